@@ -169,6 +169,7 @@ Public Class ImageListBox
 
         ' Cropping works on a copy, so the caller's image is not cropped.
         Dim bmp = New Bitmap(img)
+        bmp.SetResolution(img.HorizontalResolution, img.VerticalResolution)
         bmp = qCrop.GetCroppedBitmap(bmp, cropColor)
         Items.Insert(insertAt, bmp)
     End Sub
@@ -190,6 +191,7 @@ Public Class ImageListBox
             ' Only images are copied and cropped; other elements are stored as they are.
             If TypeOf (e) Is Drawing.Image And cropColor <> Drawing.Color.Transparent Then
                 Dim bmp = New Bitmap(DirectCast(e, Image))
+                bmp.SetResolution(e.HorizontalResolution, e.VerticalResolution)
                 bmp = qCrop.GetCroppedBitmap(bmp, cropColor)
                 thumbs.Add(bmp)
             Else
@@ -247,9 +249,9 @@ Public Class ImageListBox
                 e = New DrawItemEventArgs(e.Graphics, e.Font, e.Bounds, e.Index, e.State, e.ForeColor, AlternatingBackColor)
             End If
 
-            e.DrawBackground()
-            ' The clip keeps oversized images and text inside this item's bounds.
+            ' The clip keeps the background, oversized images and text inside this item's bounds.
             e.Graphics.Clip = New Drawing.Region(e.Bounds)
+            e.DrawBackground()
             Dim row = Items(e.Index)
 
             If TypeOf (row) Is Drawing.Image Then

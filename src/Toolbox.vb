@@ -14,9 +14,11 @@ Public Module Toolbox
         ' For example, 300 px at 150 dpi drawn at 96 dpi gives 192 px.
         Dim newWidth = CInt(source.Width / source.HorizontalResolution * g.DpiX)
         Dim newHeight = CInt(source.Height / source.VerticalResolution * g.DpiY)
+        Dim dpiX = g.DpiX, dpiY = g.DpiY
         g.Dispose()
         target.Dispose()
         target = New Drawing.Bitmap(newWidth, newHeight)
+        target.SetResolution(dpiX, dpiY)
         g = Drawing.Graphics.FromImage(target)
         g.DrawImage(source, 0, 0, newWidth, newHeight)
         g.Dispose()
