@@ -170,8 +170,8 @@ Public Class ImageListBox
         ' Cropping works on a copy, so the caller's image is not cropped.
         Dim bmp = New Bitmap(img)
         bmp.SetResolution(img.HorizontalResolution, img.VerticalResolution)
-        bmp = qCrop.GetCroppedBitmap(bmp, cropColor)
-        Items.Insert(insertAt, bmp)
+        Items.Insert(insertAt, qCrop.GetCroppedBitmap(bmp, cropColor))
+        bmp.Dispose()
     End Sub
 
     ''' <summary>
@@ -192,8 +192,8 @@ Public Class ImageListBox
             If TypeOf (e) Is Drawing.Image And cropColor <> Drawing.Color.Transparent Then
                 Dim bmp = New Bitmap(DirectCast(e, Image))
                 bmp.SetResolution(e.HorizontalResolution, e.VerticalResolution)
-                bmp = qCrop.GetCroppedBitmap(bmp, cropColor)
-                thumbs.Add(bmp)
+                thumbs.Add(qCrop.GetCroppedBitmap(bmp, cropColor))
+                bmp.Dispose()
             Else
                 thumbs.Add(e)
             End If
@@ -250,7 +250,7 @@ Public Class ImageListBox
             End If
 
             ' The clip keeps the background, oversized images and text inside this item's bounds.
-            e.Graphics.Clip = New Drawing.Region(e.Bounds)
+            e.Graphics.SetClip(e.Bounds)
             e.DrawBackground()
             Dim row = Items(e.Index)
 
@@ -280,6 +280,7 @@ Public Class ImageListBox
                         Dim sf = New Drawing.StringFormat(Drawing.StringFormat.GenericDefault)
                         sf.LineAlignment = Drawing.StringAlignment.Center
                         e.Graphics.DrawString(row(i).ToString(), e.Font, solidBrush, rctDest, sf)
+                        sf.Dispose()
                     End If
                     ' The next column starts a full column width on, however narrow the image was.
                     leftPos += CInt(_columnWidths(i))
@@ -288,6 +289,7 @@ Public Class ImageListBox
                 e.Graphics.DrawString(row.ToString(), e.Font, solidBrush, New Drawing.Rectangle(e.Bounds.Left, e.Bounds.Top, e.Bounds.Width, e.Bounds.Height), Drawing.StringFormat.GenericDefault)
             End If
         End If
+        solidBrush.Dispose()
         ' The focus rectangle is drawn even when the list is empty.
         e.DrawFocusRectangle()
         MyBase.OnDrawItem(e)

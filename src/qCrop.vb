@@ -14,6 +14,9 @@ Public Module qCrop
         End If
 
         Dim sourceRectangle As Drawing.Rectangle = GetCropArea(target)
+        target.Dispose()
+        ' With no visible pixel there is nothing to crop to, so the whole source is kept.
+        If sourceRectangle.IsEmpty Then sourceRectangle.Size = source.Size
 
         Return source.Clone(sourceRectangle, source.PixelFormat)
     End Function
@@ -47,6 +50,12 @@ Public Module qCrop
         For offset = 3 To size - 1 Step 4
             If bytes(offset) <> 0 Then Exit For
         Next
+
+        ' With no visible pixel at all the area is empty.
+        If offset >= size Then
+            source.UnlockBits(sourceData)
+            Return Rectangle.Empty
+        End If
 
         ' When you exit the loop, offset / bytesPerRow = the line on which this pixel lies.  
         ' That will be the top of your content:

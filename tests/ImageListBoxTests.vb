@@ -139,6 +139,11 @@ Public Class ImageListBoxTests
         Assert.Equal(Color.Red.ToArgb(), cropped.GetPixel(0, 0).ToArgb())
         pic.MakeTransparent(Color.White)
         Assert.Equal(rect, qCrop.GetCropArea(pic))
+        ' A picture all of the crop colour has nothing visible: it is kept whole.
+        Dim blank = Picture(40, 30, 96, Color.White, Rectangle.Empty, Color.White)
+        Assert.Equal(New Size(40, 30), qCrop.GetCroppedBitmap(blank, Color.White).Size)
+        blank.MakeTransparent(Color.White)
+        Assert.Equal(Rectangle.Empty, qCrop.GetCropArea(blank))
     End Sub
 
     <Fact>
