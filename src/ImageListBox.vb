@@ -267,12 +267,12 @@ Public Class ImageListBox
                         Dim img As Drawing.Image = DirectCast(row(i), Drawing.Image)
                         ' An image is limited to its column width and the row height, so it is
                         ' trimmed, not shrunk.
-                        Dim __w As Integer = Math.Min(CInt(img.Width / img.HorizontalResolution * e.Graphics.DpiY), CInt(_columnWidths(i)))
-                        Dim __h As Integer = Math.Min(CInt(img.Height / img.VerticalResolution * e.Graphics.DpiX), e.Bounds.Height)
-                        Dim rctDest = New Drawing.Rectangle(e.Bounds.Left + leftPos, e.Bounds.Top, __w, __h)
+                        Dim w As Integer = Math.Min(CInt(img.Width / img.HorizontalResolution * e.Graphics.DpiY), CInt(_columnWidths(i)))
+                        Dim h As Integer = Math.Min(CInt(img.Height / img.VerticalResolution * e.Graphics.DpiX), e.Bounds.Height)
+                        Dim rctDest = New Drawing.Rectangle(e.Bounds.Left + leftPos, e.Bounds.Top, w, h)
                         ' The source rectangle maps the trimmed size back to image pixels, e.g. 40
                         ' device px at 96 dpi of a 72 dpi image reads 30 source px.
-                        Dim rctSrc = New Drawing.Rectangle(0, 0, CInt(__w * img.HorizontalResolution / e.Graphics.DpiY), CInt(__h * img.VerticalResolution / e.Graphics.DpiX))
+                        Dim rctSrc = New Drawing.Rectangle(0, 0, CInt(w * img.HorizontalResolution / e.Graphics.DpiY), CInt(h * img.VerticalResolution / e.Graphics.DpiX))
                         e.Graphics.DrawImage(row(i), rctDest, rctSrc, Drawing.GraphicsUnit.Pixel)
                         img = Nothing
                     Else
