@@ -34,7 +34,7 @@ Public Module qCrop
         Dim bytesPerRow As Integer = Math.Abs(sourceData.Stride)
         Dim width As Integer = sourceData.Width
         Dim height As Integer = sourceData.Height
-        ' Size includes any row padding from Stride, so row = offset / bytesPerRow.
+        ' Size includes any row padding from Stride, so row = offset \ bytesPerRow.
         Dim size As Integer = bytesPerRow * height
         Dim bytes As Byte() = New Byte(size - 1) {}
 
@@ -57,16 +57,16 @@ Public Module qCrop
             Return Rectangle.Empty
         End If
 
-        ' When you exit the loop, offset / bytesPerRow = the line on which this pixel lies.  
+        ' When you exit the loop, offset \ bytesPerRow = the line on which this pixel lies.  
         ' That will be the top of your content:
-        area.Y = CInt(Fix(offset / bytesPerRow))
+        area.Y = offset \ bytesPerRow
 
         ' Search for the other three corners:
         For offset = size - 1 To 3 Step -4
             If bytes(offset) <> 0 Then Exit For
         Next
 
-        area.Height = CInt(Fix(offset / bytesPerRow) - area.Y + 1)
+        area.Height = offset \ bytesPerRow - area.Y + 1
 
         For col = 0 To width - 1
             ' Stepping by bytesPerRow walks down one column of alpha bytes.
