@@ -286,7 +286,7 @@ Public Class ImageListBox
                     leftPos += CInt(_columnWidths(i))
                 Next
             Else
-                e.Graphics.DrawString(row.ToString(), e.Font, solidBrush, New Drawing.Rectangle(e.Bounds.Left, e.Bounds.Top, e.Bounds.Width, e.Bounds.Height), Drawing.StringFormat.GenericDefault)
+                e.Graphics.DrawString(row.ToString(), e.Font, solidBrush, e.Bounds, Drawing.StringFormat.GenericDefault)
             End If
         End If
         solidBrush.Dispose()
